@@ -86,10 +86,9 @@ Public Class AirFunnel
                 End If
             Next
 
+            ' A running server and its client go on; the worker is started only when it isn't running.
             Try
-                If bwTCPserver.IsBusy Then bwTCPserver.CancelAsync()
-
-                bwTCPserver.RunWorkerAsync()
+                If Not bwTCPserver.IsBusy Then bwTCPserver.RunWorkerAsync()
             Catch ex As Exception
                 Log("Could not start server: " & ex.Message, cLog.severity.info)
             End Try

@@ -49,11 +49,11 @@ Public Class AirFunnelConnection
         Select Case newState
             Case TCPlistener.state.Connected
                 ' The rate timer starts only on the Connecting to Connected transition. Entering
-                ' idle stops it without resetting the count.
+                ' Disconnected stops it without resetting the count.
                 If oldState = TCPlistener.state.Connecting Then
                     tPerf.Enabled = True
                 End If
-            Case TCPlistener.state.idle
+            Case TCPlistener.state.Disconnected
                 tPerf.Enabled = False
             Case Else
 

@@ -83,7 +83,15 @@ Public Class TCPlistener
     End Sub
 
     ''' <summary>
-    ''' The worker passes codes through ReportProgress: 0, 1 and 2 are states, and 10 carries
+    ''' Called on the worker's thread, so that states and data are raised in the order they happen;
+    ''' ReportProgress would post each to the thread pool, where they can overtake each other.
+    ''' </summary>
+    Private Sub report(ByVal code As Integer, Optional ByVal data As Byte() = Nothing)
+        bwSocketHandler_progress(bwSocketHandler, New ProgressChangedEventArgs(code, data))
+    End Sub
+
+    ''' <summary>
+    ''' The worker passes codes through report: 0, 1 and 2 are states, and 10 carries
     ''' received bytes in UserState.
     ''' </summary>
     Private Sub bwSocketHandler_progress(ByVal s As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bwSocketHandler.ProgressChanged
@@ -110,14 +118,14 @@ Public Class TCPlistener
                     conn.LingerState = New LingerOption(False, 1) 'immediate close (drop dc), see http://msdn.microsoft.com/en-us/library/system.net.sockets.socket.lingerstate.aspx
                     conn.SendTimeout = sendTimeout
                     conn.ReceiveTimeout = recvTimeout
-                    bwSocketHandler.ReportProgress(1)
+                    report(1)
 
                     conn.Connect(target)
                     Log("Successfully connected " & target.ToString, cLog.severity.notice)
 
                     Try 'Attempt connection
                         Using netStream As NetworkStream = conn.GetStream
-                            bwSocketHandler.ReportProgress(2)
+                            report(2)
                             ' Each pass sends at most one queued message and does one read. It
                             ' sleeps only when neither happened.
                             While Not bwSocketHandler.CancellationPending
@@ -134,15 +142,16 @@ Public Class TCPlistener
                                     netStream.Flush()
                                 End If
 
-                                'Handle RX
-                                If netStream.DataAvailable Then
+                                'Handle RX; a socket that polls readable with no data has been closed by the peer
+                                If netStream.DataAvailable OrElse conn.Client.Poll(0, SelectMode.SelectRead) Then
                                     hasData = True
                                     ' The VB upper bound makes this 8193 bytes; a read of 100
                                     ' bytes is then trimmed to data(0..99).
                                     Dim data(8192) As Byte
                                     Dim readCount As Int32 = netStream.Read(data, 0, data.Length)
+                                    If readCount = 0 Then Exit While 'end of stream: report Disconnected and reconnect
                                     ReDim Preserve data(readCount - 1)
-                                    bwSocketHandler.ReportProgress(10, data)
+                                    report(10, data)
                                 End If
 
                                 'Sleep to prevent hogging cpu
@@ -156,10 +165,10 @@ Public Class TCPlistener
                     End Try
                     ' This runs after a normal cancel as well as after a stream error, so
                     ' listeners always see Disconnected.
-                    bwSocketHandler.ReportProgress(0)
+                    report(0)
                 End Using
             Catch ex As Exception
-                bwSocketHandler.ReportProgress(0)
+                report(0)
                 ' For example, a reconnectDelay of 5000 logs "5 seconds".
                 Log("Could not connect to '" & target.ToString & "' - will retry in " & CStr(reconnectDelay / 1000) & " seconds", cLog.severity.warning)
                 Thread.Sleep(reconnectDelay)

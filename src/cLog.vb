@@ -81,6 +81,7 @@ Public Class cLog
                             files.Add(target)
                         Else
                             Log("This target file is already added: '" & target & "'", cLog.severity.warning)
+                            Exit Sub
                         End If
                 End Select
             Case Else
@@ -96,7 +97,7 @@ Public Class cLog
 
     ''' <summary>This overloaded method is the same as addTarget(string, object, severity) but its more practical to use from other languages,e.g. VB.Net supports optional parameters while C# doesn't</summary>
     Public Overloads Sub addTarget(ByVal name As String, ByVal type As targetType, ByVal target As Object, Optional ByRef minimalSeverity As severity = severity.info)
-        Throw New NotImplementedException("Method not implemented yet")
+        addTarget(name, target, minimalSeverity)
     End Sub
 
     ''' <summary>Removes a registered target from the log class, cleaning up resources. Removing is done quiet!</summary>
@@ -208,11 +209,17 @@ Public Class cLog
                         Console.ForegroundColor = SeverityToConsoleColor(msg._severity)
                         Console.WriteLine(msg.getStamp & msg._message)
                     End If
-                    QueueWorker.ReportProgress(1, msg)
+                    ' While cancel flushes (doWhile = 1) the message is written here, before cancel
+                    ' removes the targets; RichTextBox targets skip it.
+                    If doWhile = 1 Then
+                        ProgressChanged(Me, New System.ComponentModel.ProgressChangedEventArgs(1, msg))
+                    Else
+                        QueueWorker.ReportProgress(1, msg)
+                    End If
 
                 Else
                     ' With doWhile = 1 the loop ends only once the queue is empty, so every queued
-                    ' message is still handed to ReportProgress before doWhile becomes 0.
+                    ' message is still written before doWhile becomes 0.
                     If doWhile = 1 Then
                         Exit While
                     End If
@@ -258,6 +265,8 @@ Public Class cLog
                                 .AppendText(msg.getStamp & msg._message & Environment.NewLine)
                                 .ScrollToCaret()
                             End With
+                        Case "System.Diagnostics.EventLog"
+                            t._target.WriteEntry(msg.getStamp & msg._message, SyslogSeverityToEventLogSeverity(msg._severity))
                         Case "System.IO.StreamWriter"
                             t._target.WriteLine(msg.getStamp & msg._message)
                             t._target.Flush()

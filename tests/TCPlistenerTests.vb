@@ -1,0 +1,62 @@
+''' <summary>TCPlistener as AirFunnelConnection uses it: reconnecting, with a delay between tries.</summary>
+Public Class TCPlistenerTests
+
+    Private Shared Function Loopback(port As Integer) As Net.IPEndPoint
+        Return New Net.IPEndPoint(Net.IPAddress.Loopback, port)
+    End Function
+
+    <Fact>
+    Public Sub ReconnectsAfterThePeerClosesAndRaisesTheNewConnectionsData()
+        Using source As New TestSource(21060)
+            Dim connection As New TCPlistener(True, 200)
+            Dim states As New Concurrent.ConcurrentQueue(Of TCPlistener.state)
+            Dim received As New Concurrent.ConcurrentQueue(Of Byte())
+            AddHandler connection.connectionStateChanged, Sub(oldState, newState) states.Enqueue(newState)
+            AddHandler connection.dataRx, Sub(data) received.Enqueue(data)
+            connection.connect(Loopback(21060))
+            Try
+                Assert.True(source.WaitForConnections(1))
+                Assert.True(TestSource.WaitUntil(Function() connection.connectionState = TCPlistener.state.Connected))
+                source.CloseConnections()
+                Assert.True(source.WaitForConnections(2))
+                Assert.True(TestSource.WaitUntil(Function() states.Count = 5))
+                Assert.Equal(New TCPlistener.state() {TCPlistener.state.Connecting, TCPlistener.state.Connected, TCPlistener.state.Disconnected,
+                              TCPlistener.state.Connecting, TCPlistener.state.Connected}, states.ToArray)
+                source.Send("@again")
+                Assert.True(TestSource.WaitUntil(Function() Text.Encoding.ASCII.GetString(received.SelectMany(Function(data) data).ToArray) = "@again"))
+            Finally
+                connection.disconnect()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RetriesAConnectUntilAPeerListens()
+        Dim connection As New TCPlistener(True, 200)
+        connection.connect(Loopback(21061))
+        Try
+            Threading.Thread.Sleep(700)
+            Using source As New TestSource(21061)
+                Assert.True(source.WaitForConnections(1))
+                Assert.True(TestSource.WaitUntil(Function() connection.connectionState = TCPlistener.state.Connected))
+            End Using
+        Finally
+            connection.disconnect()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SendsQueuedBytesToThePeer()
+        Using source As New TestSource(21062)
+            Dim connection As New TCPlistener(True, 200)
+            connection.connect(Loopback(21062))
+            Try
+                Assert.True(source.WaitForConnections(1))
+                connection.dataTx("@to the source")
+                Assert.Equal("@to the source", source.ReceiveFromNewest(14))
+            Finally
+                connection.disconnect()
+            End Try
+        End Using
+    End Sub
+End Class
