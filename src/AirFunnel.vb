@@ -29,7 +29,14 @@ Public Class AirFunnel
             watcher.Filter = configFile
             watcher.NotifyFilter = IO.NotifyFilters.LastWrite
 
-            AddHandler watcher.Changed, AddressOf reloadConfig
+            ' An error in a reload is logged, as it would otherwise end the process.
+            AddHandler watcher.Changed, Sub()
+                                            Try
+                                                reloadConfig()
+                                            Catch ex As Exception
+                                                Log("Could not reload the config file: " & ex.Message, cLog.severity.err)
+                                            End Try
+                                        End Sub
             watcher.EnableRaisingEvents = True
         Catch ex As Exception
             Log("Could not set up FSWatcher, on-the-fly reload of the config file will be disabled: " & ex.Message, cLog.severity.warning)
@@ -52,7 +59,7 @@ Public Class AirFunnel
 
         Dim xml As Xml.XmlDocument = New Xml.XmlDocument
 
-        xml.Load(configFile)
+        xml.Load(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, configFile))
 
         ' serverPort only affects the listener once the worker starts again.
         Dim x As Xml.XmlAttribute = xml.SelectSingleNode("/AirFunnel").Attributes("serverPort")
@@ -204,6 +211,7 @@ Public Class AirFunnel
 
                 bwTCPserver.ReportProgress(0)
             Loop
+            .Stop()
         End With
     End Sub
 

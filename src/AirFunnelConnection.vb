@@ -26,6 +26,8 @@ Public Class AirFunnelConnection
     End Sub
 
     Private msgsIn As Integer = 0
+    ''' <summary>The text after the last CR received, completed by the next chunk.</summary>
+    Private rxRest As String = ""
 
     Sub cancel()
         Log("Disconnect requested!")
@@ -34,8 +36,11 @@ Public Class AirFunnelConnection
 
     Private Sub handle_RX(ByVal data As Byte()) Handles connection.dataRx
         ' Splits on CR only. Trim removes a leftover LF and any spaces, so CRLF input still
-        ' matches "@".
-        For Each line As String In System.Text.Encoding.ASCII.GetString(data).Split(vbCr)
+        ' matches "@". A line is taken once its CR has arrived; a line split across two chunks
+        ' waits in rxRest for its end.
+        Dim text As String = rxRest & System.Text.Encoding.ASCII.GetString(data)
+        rxRest = text.Substring(text.LastIndexOf(vbCr) + 1)
+        For Each line As String In text.Substring(0, text.Length - rxRest.Length).Split(vbCr)
             If Not line.Trim.StartsWith("@") Then
                 Continue For
             End If
@@ -55,6 +60,7 @@ Public Class AirFunnelConnection
                 End If
             Case TCPlistener.state.Disconnected
                 tPerf.Enabled = False
+                rxRest = ""
             Case Else
 
         End Select

@@ -54,7 +54,12 @@ Public Class TCPlistener
         ' If the worker is still running, only target changes; the running loop picks it up at its
         ' next Connect.
         If Not bwSocketHandler.IsBusy Then
+            ' Started without the caller's SynchronizationContext, so that the worker's end is not
+            ' posted to a UI thread that waits for it above: IsBusy would stay True.
+            Dim context As SynchronizationContext = SynchronizationContext.Current
+            SynchronizationContext.SetSynchronizationContext(Nothing)
             bwSocketHandler.RunWorkerAsync()
+            SynchronizationContext.SetSynchronizationContext(context)
         End If
     End Sub
     Public Sub disconnect()

@@ -17,8 +17,8 @@ Public Class cLog
         msg._severity = severity
         msg.source = source
 
-        ' Messages are dropped, not queued, unless the worker is running (doWhile = 2). This
-        ' covers both before DoWork has started and during cancel.
+        ' Messages are dropped, not queued, unless the log is running (doWhile = 2, set by New).
+        ' This covers both during and after cancel.
         If doWhile < 2 Then
             Exit Sub
         End If
@@ -113,6 +113,8 @@ Public Class cLog
             ' unregistered.
             Select Case tt._target.GetType.ToString
                 Case "System.Diagnostics.EventLog", "System.IO.StreamWriter"
+                    ' The file may be added again.
+                    If TypeOf tt._target Is IO.StreamWriter Then files.RemoveAll(Function(f) IO.Path.GetFullPath(f) = IO.Path.GetFullPath(tt._target.BaseStream.Name))
                     'close the file etc
                     tt._target.Close()
             End Select
@@ -127,9 +129,10 @@ Public Class cLog
 
     ''' <summary>This method cancels the log process</summary>
     Public Sub cancel()
-        ' Blocks in 10 ms steps until DoWork sets doWhile to 0. From here on, Log drops new
-        ' messages because doWhile is below 2.
-        doWhile = 1
+        ' Blocks in 10 ms steps until DoWork sets doWhile to 0; once the worker has ended
+        ' (doWhile = 0), it does not wait. From here on, Log drops new messages because doWhile is
+        ' below 2.
+        If doWhile = 2 Then doWhile = 1
         Dim n As DateTime = Now
         Console.WriteLine("cLog cancel detected - will flush all remaining messages (" & queue.Count & ")")
         While doWhile > 0
@@ -165,10 +168,11 @@ Public Class cLog
     Private Shared WithEvents queue As New Queue(Of Message)
 
     ''' <summary>
-    ''' Each instance starts its own worker on construction, and the worker is what sets doWhile to
-    ''' 2.
+    ''' Each instance sets doWhile to 2 and starts its own worker on construction, so a cancel
+    ''' before DoWork has started still waits for the worker's flush.
     ''' </summary>
     Public Sub New()
+        doWhile = 2
         QueueWorker = New System.ComponentModel.BackgroundWorker
         QueueWorker.WorkerReportsProgress = True
         QueueWorker.WorkerSupportsCancellation = True
@@ -196,13 +200,16 @@ Public Class cLog
     ''' when created on the UI thread.
     ''' </summary>
     Private Sub DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles QueueWorker.DoWork
-        doWhile = 2
         Dim msg As Message
         Try
             While doWhile > 0
                 If queue.Count > 0 Then
                     'lock message queue and pop message
-                    SyncLock queue : msg = queue.Dequeue : End SyncLock
+                    ' Another instance's worker may have taken the last message since Count.
+                    SyncLock queue
+                        If queue.Count = 0 Then Continue While
+                        msg = queue.Dequeue
+                    End SyncLock
                     ' _enableConsole is the backing field of the shared enableConsole property.
                     If _enableConsole Then
 
@@ -241,7 +248,10 @@ Public Class cLog
         End If
 
         Try
-            For Each target As KeyValuePair(Of String, Target) In targets
+            ' A copy, as addTarget and deleteTarget may change targets meanwhile.
+            Dim snapshot() As KeyValuePair(Of String, Target)
+            SyncLock targets : snapshot = targets.ToArray : End SyncLock
+            For Each target As KeyValuePair(Of String, Target) In snapshot
                 Dim t As Target = target.Value
                 ' A target takes messages at or above its own level. For example, a warning (4)
                 ' target gets err (3) but not info (6).

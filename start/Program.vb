@@ -3,9 +3,6 @@
 ''' </summary>
 Module Program
     Sub Main()
-        ' AirFunnel loads config.xml from the current directory and watches the base directory.
-        IO.Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
-
         Dim log As New cLog
         log.addTarget("console", "#CONSOLE#")
 

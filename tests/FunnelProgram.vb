@@ -1,6 +1,6 @@
 ''' <summary>
-''' Runs the funnel's console program under Mono in a folder of its own, beside its config.xml, and
-''' collects what it prints.
+''' Runs the funnel's console program under Mono in a folder of its own, beside its config.xml, from
+''' another working directory, and collects what it prints.
 ''' </summary>
 Public Class FunnelProgram
     Implements IDisposable
@@ -15,8 +15,8 @@ Public Class FunnelProgram
             IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), IO.Path.Combine(folder, file))
         Next
         WriteConfig(config)
-        program = Process.Start(New ProcessStartInfo("mono", "AirFunnelStart.exe") With {
-            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        program = Process.Start(New ProcessStartInfo("mono", IO.Path.Combine(folder, "AirFunnelStart.exe")) With {
+            .WorkingDirectory = IO.Path.GetTempPath(), .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         AddHandler program.OutputDataReceived, Sub(sender, e) output.Enqueue(e.Data)
         program.BeginOutputReadLine()
     End Sub
@@ -44,6 +44,13 @@ Public Class FunnelProgram
 
     ''' <summary>Connects a client to the funnel's server and waits until the funnel takes data for it.</summary>
     Public Function ConnectClient(port As Integer) As Net.Sockets.TcpClient
+        Dim client As Net.Sockets.TcpClient = Connect(port)
+        Assert.True(WaitForOutput("will enable data processing"))
+        Return client
+    End Function
+
+    ''' <summary>Connects a client to a server on the port once it listens.</summary>
+    Public Shared Function Connect(port As Integer) As Net.Sockets.TcpClient
         Dim client As Net.Sockets.TcpClient = Nothing
         Assert.True(TestSource.WaitUntil(
             Function()
@@ -54,7 +61,6 @@ Public Class FunnelProgram
                     Return False
                 End Try
             End Function))
-        Assert.True(WaitForOutput("will enable data processing"))
         Return client
     End Function
 

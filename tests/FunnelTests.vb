@@ -1,4 +1,4 @@
-''' <summary>The funnel's jobs, run through its console program as a user starts it.</summary>
+''' <summary>The funnel's jobs, run through its console program as a user starts it, and a restart in one process.</summary>
 Public Class FunnelTests
 
     <Fact>
@@ -6,7 +6,10 @@ Public Class FunnelTests
         Using source As New TestSource(21002), funnel As New FunnelProgram(FunnelProgram.Config(21000, 21002))
             Assert.True(source.WaitForConnections(1))
             Using client As Net.Sockets.TcpClient = funnel.ConnectClient(21000)
-                source.Send("@first" & vbCr & "no at sign" & vbCrLf & "@second" & vbCrLf & "@last" & vbCr)
+                ' A line may reach the funnel in two parts.
+                source.Send("@fi")
+                Threading.Thread.Sleep(500)
+                source.Send("rst" & vbCr & "no at sign" & vbCrLf & "@second" & vbCrLf & "@last" & vbCr)
                 Dim expected As String = "127.0.0.1>@first" & vbCrLf & "127.0.0.1>@second" & vbCrLf & "127.0.0.1>@last" & vbCrLf
                 Assert.Equal(expected, TestSource.ReadText(client, expected.Length))
             End Using
@@ -60,6 +63,28 @@ Public Class FunnelTests
                 funnel.WriteConfig(FunnelProgram.Config(21050, 21052, 21053))
                 Assert.True(source2.WaitForConnections(1))
                 AssertALineOfEachReaches(client, source1, source2)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFunnelStartedAfterACancelledOneServesOnItsPort()
+        IO.File.WriteAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, AirFunnel.configFile), FunnelProgram.Config(21070, 21072))
+        Using source As New TestSource(21072)
+            Dim first As New AirFunnel
+            Using client As Net.Sockets.TcpClient = FunnelProgram.Connect(21070)
+                first.cancel()
+                ' The server closes the connection as its worker ends.
+                Assert.Equal("", TestSource.ReadText(client, 1))
+            End Using
+
+            Dim second As New AirFunnel
+            Using client As Net.Sockets.TcpClient = FunnelProgram.Connect(21070)
+                Assert.True(source.WaitForConnections(2))
+                Threading.Thread.Sleep(1000)
+                source.Send("@again" & vbCrLf)
+                Assert.Equal("127.0.0.1>@again" & vbCrLf, TestSource.ReadText(client, 18))
+                second.cancel()
             End Using
         End Using
     End Sub

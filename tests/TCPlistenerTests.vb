@@ -46,6 +46,25 @@ Public Class TCPlistenerTests
     End Sub
 
     <Fact>
+    Public Sub ARestartFromAUIThreadConnectsToTheNewTarget()
+        Dim testContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+        Using source1 As New TestSource(21063), source2 As New TestSource(21064)
+            Dim connection As New TCPlistener(True, 200)
+            ' As in a WinForms program, connect is called on the UI thread, which waits in it.
+            Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
+            Try
+                connection.connect(Loopback(21063))
+                Assert.True(source1.WaitForConnections(1))
+                connection.connect(Loopback(21064), True)
+                Assert.True(source2.WaitForConnections(1))
+            Finally
+                Threading.SynchronizationContext.SetSynchronizationContext(testContext)
+                connection.disconnect()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SendsQueuedBytesToThePeer()
         Using source As New TestSource(21062)
             Dim connection As New TCPlistener(True, 200)

@@ -4,14 +4,6 @@
 ''' <summary>cLog as a program uses it: a New cLog, its targets, cLog.Log and cancel.</summary>
 Public Class cLogTests
 
-    ''' <summary>A new cLog once its worker runs: until then Log drops every message.</summary>
-    Private Shared Function StartLog() As cLog
-        Dim log As New cLog
-        Dim running As Reflection.FieldInfo = GetType(cLog).GetField("doWhile", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        Assert.True(TestSource.WaitUntil(Function() CInt(running.GetValue(Nothing)) = 2))
-        Return log
-    End Function
-
     Private Shared Function NewFile() As String
         Return IO.Path.Combine(IO.Path.GetTempPath(), "clog-" & Guid.NewGuid.ToString("N") & ".log")
     End Function
@@ -19,7 +11,7 @@ Public Class cLogTests
     <Fact>
     Public Sub AFileTargetTakesItsSeveritiesAndCancelFlushesTheQueue()
         Dim file As String = NewFile()
-        Dim log As cLog = StartLog()
+        Dim log As New cLog
         log.addTarget("file", file, cLog.severity.warning)
         cLog.Log("an error", cLog.severity.err)
         cLog.Log("a warning", cLog.severity.warning)
@@ -33,9 +25,23 @@ Public Class cLogTests
     End Sub
 
     <Fact>
+    Public Sub CancelReturnsBeforeTheWorkerRunsAndWhenCalledAgain()
+        Dim file As String = NewFile()
+        Assert.True(Threading.Tasks.Task.Run(
+            Sub()
+                Dim log As New cLog
+                log.addTarget("file", file)
+                cLog.Log("logged at once")
+                log.cancel()
+                log.cancel()
+            End Sub).Wait(5000))
+        Assert.Contains("logged at once", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
     Public Sub AFileAddedTwiceLeavesTheOtherTargetsWorking()
         Dim file1 As String = NewFile(), file2 As String = NewFile()
-        Dim log As cLog = StartLog()
+        Dim log As New cLog
         log.addTarget("first", file1)
         log.addTarget("again", file1)
         log.addTarget("second", file2)
@@ -51,7 +57,7 @@ Public Class cLogTests
         Dim folder As String = NewFile()
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & folder)
         Try
-            Dim log As cLog = StartLog()
+            Dim log As New cLog
             log.addTarget("eventlog", New EventLog("AirFunnelTest", ".", "AirFunnelTestSource"))
             cLog.Log("an error entry", cLog.severity.err)
             cLog.Log("a warning entry", cLog.severity.warning)
@@ -73,7 +79,7 @@ Public Class cLogTests
             ' As in a WinForms program, the log is created on the UI thread, which writes the box.
             Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
             Try
-                Dim log As cLog = StartLog()
+                Dim log As New cLog
                 log.addTarget("box", box)
                 cLog.Log("shown in the box", cLog.severity.warning)
                 Assert.True(TestSource.WaitUntil(
@@ -91,7 +97,7 @@ Public Class cLogTests
     <Fact>
     Public Sub TheTypedOverloadAddsAWorkingTarget()
         Dim file As String = NewFile()
-        Dim log As cLog = StartLog()
+        Dim log As New cLog
         log.addTarget("typed", cLog.targetType.filePlaintext, file)
         cLog.Log("through the typed overload")
         log.cancel()
