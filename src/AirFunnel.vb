@@ -62,8 +62,8 @@ Public Class AirFunnel
         xml.Load(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, configFile))
 
         ' serverPort only affects the listener once the worker starts again.
-        Dim x As Xml.XmlAttribute = xml.SelectSingleNode("/AirFunnel").Attributes("serverPort")
-        If Not x Is Nothing Then serverPort = x.Value
+        Dim xServerPort As Xml.XmlAttribute = xml.SelectSingleNode("/AirFunnel").Attributes("serverPort")
+        If Not xServerPort Is Nothing Then serverPort = xServerPort.Value
 
         Dim xAirSources As Xml.XmlNodeList = xml.SelectNodes("/AirFunnel/airSources/source")
 
@@ -136,7 +136,7 @@ Public Class AirFunnel
         msgsOut = 0
     End Sub
 
-    Private Sub bwSocketHandler_progressChg(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles bwTCPserver.ProgressChanged
+    Private Sub bwTCPserver_progressChg(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles bwTCPserver.ProgressChanged
         ' 0 means no client and 1 means a client is connected; these are states, not percentages.
         Select Case e.ProgressPercentage
             Case 0
@@ -150,7 +150,7 @@ Public Class AirFunnel
         End Select
     End Sub
 
-    Private Sub bwSocketHandler_doWork(s As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bwTCPserver.DoWork
+    Private Sub bwTCPserver_doWork(s As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bwTCPserver.DoWork
         With New Net.Sockets.TcpListener(serverPort)
             .Start()
 
@@ -158,17 +158,17 @@ Public Class AirFunnel
             ' only one client is served at a time.
             Do Until bwTCPserver.CancellationPending
                 Try
-                    Dim mc As Net.Sockets.TcpClient = .AcceptTcpClient
+                    Dim client As Net.Sockets.TcpClient = .AcceptTcpClient
 
                     bwTCPserver.ReportProgress(1)
 
-                    Log("Client connected: " & mc.Client.RemoteEndPoint.ToString, cLog.severity.info)
+                    Log("Client connected: " & client.Client.RemoteEndPoint.ToString, cLog.severity.info)
 
-                    Dim ns As Net.Sockets.NetworkStream = mc.GetStream
+                    Dim ns As Net.Sockets.NetworkStream = client.GetStream
 
                     ' Connected reflects the last socket operation, so a dropped client is usually
                     ' noticed only after a failed write.
-                    Do While Not bwTCPserver.CancellationPending And mc.Connected And ns.CanWrite
+                    Do While Not bwTCPserver.CancellationPending And client.Connected And ns.CanWrite
                         Try
                             If inQueue.Count = 0 Then
                                 Threading.Thread.Sleep(100)
@@ -181,9 +181,8 @@ Public Class AirFunnel
                             ' The whole queue is taken in one step so enqueuers wait only for the
                             ' copy, not the network write.
                             SyncLock inQueue
-                                Dim lo() As String = inQueue.ToArray()
+                                l.AddRange(inQueue)
                                 inQueue.Clear()
-                                l.AddRange(lo)
                             End SyncLock
 
                             For Each li As String In l
