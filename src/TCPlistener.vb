@@ -108,9 +108,9 @@ Public Class TCPlistener
             Case 2
                 changeConnectionState(state.Connected)
             Case 10 'data RX
-                RaiseEvent dataRx(CType(e.UserState, Byte()))
+                RaiseEvent dataRx(e.UserState)
             Case Else
-                Log("Unknown code from BW: " & CStr(e.ProgressPercentage), cLog.severity.warning)
+                Log("Unknown code from BW: " & e.ProgressPercentage, cLog.severity.warning)
         End Select
     End Sub
     Private Sub bwSocketHandler_doWork(ByVal s As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bwSocketHandler.DoWork
@@ -175,7 +175,7 @@ Public Class TCPlistener
             Catch ex As Exception
                 report(0)
                 ' For example, a reconnectDelay of 5000 logs "5 seconds".
-                Log("Could not connect to '" & target.ToString & "' - will retry in " & CStr(reconnectDelay / 1000) & " seconds", cLog.severity.warning)
+                Log("Could not connect to '" & target.ToString & "' - will retry in " & reconnectDelay / 1000 & " seconds", cLog.severity.warning)
                 Thread.Sleep(reconnectDelay)
             End Try
         Loop While Not bwSocketHandler.CancellationPending And Me.reconnect
