@@ -210,8 +210,7 @@ Public Class cLog
                         If queue.Count = 0 Then Continue While
                         msg = queue.Dequeue
                     End SyncLock
-                    ' _enableConsole is the backing field of the shared enableConsole property.
-                    If _enableConsole Then
+                    If enableConsole Then
 
                         Console.ForegroundColor = SeverityToConsoleColor(msg._severity)
                         Console.WriteLine(msg.getStamp & msg._message)
