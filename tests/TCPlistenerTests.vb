@@ -45,13 +45,24 @@ Public Class TCPlistenerTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The context of a UI thread that waits: what is posted to it doesn't run. (Mono's
+    ''' WindowsFormsSynchronizationContext posts to the thread that made the first one, which only
+    ''' the RichTextBox test may be.)
+    ''' </summary>
+    Private Class WaitingUIThreadContext
+        Inherits Threading.SynchronizationContext
+        Public Overrides Sub Post(callback As Threading.SendOrPostCallback, state As Object)
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ARestartFromAUIThreadConnectsToTheNewTarget()
         Dim testContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
         Using source1 As New TestSource(21063), source2 As New TestSource(21064)
             Dim connection As New TCPlistener(True, 200)
             ' As in a WinForms program, connect is called on the UI thread, which waits in it.
-            Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
+            Threading.SynchronizationContext.SetSynchronizationContext(New WaitingUIThreadContext)
             Try
                 connection.connect(Loopback(21063))
                 Assert.True(source1.WaitForConnections(1))

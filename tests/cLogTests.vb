@@ -77,6 +77,8 @@ Public Class cLogTests
         Dim testContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
         Using box As New Windows.Forms.RichTextBox
             ' As in a WinForms program, the log is created on the UI thread, which writes the box.
+            ' Mono's WindowsFormsSynchronizationContext posts to the thread that made the first one,
+            ' so no other test makes one.
             Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext)
             Try
                 Dim log As New cLog
