@@ -99,7 +99,7 @@ Public Class TCPlistener
     ''' The worker passes codes through report: 0, 1 and 2 are states, and 10 carries
     ''' received bytes in UserState.
     ''' </summary>
-    Private Sub bwSocketHandler_progress(ByVal s As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bwSocketHandler.ProgressChanged
+    Private Sub bwSocketHandler_progress(ByVal s As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs)
         Select Case e.ProgressPercentage
             Case 0
                 changeConnectionState(state.Disconnected)
